@@ -1,6 +1,40 @@
 Public Class MapiTests
 
     <Fact>
+    Public Sub SendHandsEveryPartToTheMailProgram()
+        Dim attachment As String = Path.GetTempFileName()
+        Dim output As String = Path.GetTempFileName()
+        Environment.SetEnvironmentVariable("MAPI32_OUT", output)
+        Try
+            Dim message As New Mapi()
+            message.AddToRecipient("Ann Lee", "ann@example.org")
+            message.AddToRecipient("bob@example.org")
+            message.AddCcRecipient("Cy", "cy@example.org")
+            message.BccRecipients.Add(New MapiRecipient("di@example.org"))
+            message.Subject = "Report"
+            message.Body = "Hi Ann," & vbLf & "see the report."
+            message.AddAttachment(attachment)
+            message.Send()
+
+            Assert.Equal(String.Join(vbLf,
+                "To: Ann Lee <ann@example.org>",
+                "To: bob@example.org <bob@example.org>",
+                "Cc: Cy <cy@example.org>",
+                "Bcc: di@example.org <di@example.org>",
+                "Subject: Report",
+                "Attachment: " & Path.GetFileName(attachment) & " (" & attachment & ")",
+                "",
+                "Hi Ann,",
+                "see the report.",
+                ""), File.ReadAllText(output))
+        Finally
+            Environment.SetEnvironmentVariable("MAPI32_OUT", Nothing)
+            File.Delete(attachment)
+            File.Delete(output)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AddAttachmentRefusesMissingFileAndListsExistingOne()
         Dim message As New Mapi()
         Dim missing As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
