@@ -232,13 +232,22 @@ Public Class Mapi
 
         'Starting a thread here due to the fact TOM_STA has no affect when running on 
         'a version of the OS which doesn't support MultiThreadingApartment(2000)
-        m_thread = New Thread(AddressOf sendInternal)
+        ' What sendInternal throws on its thread is kept, to be thrown to Send's caller.
+        Dim sendError As Exception = Nothing
+        m_thread = New Thread(Sub()
+                                  Try
+                                      sendInternal()
+                                  Catch ex As Exception
+                                      sendError = ex
+                                  End Try
+                              End Sub)
         ' The MAPI dialog runs on its own thread so it can get an STA apartment whatever the
         ' caller's apartment is.
         m_thread.TrySetApartmentState(ApartmentState.STA)
         m_thread.Start()
         ' Join makes Send block until sendInternal returns.
         m_thread.Join()
+        If sendError IsNot Nothing Then Throw sendError
 
     End Sub
 

@@ -35,6 +35,18 @@ Public Class MapiTests
     End Sub
 
     <Fact>
+    Public Sub SendRaisesTheMailProgramsFailureToItsCaller()
+        Dim attachment As String = Path.GetTempFileName()
+        Dim message As New Mapi()
+        message.AddToRecipient("ann@example.org")
+        message.AddAttachment(attachment)
+        File.Delete(attachment)
+
+        Dim ex = Assert.Throws(Of MapiException)(Sub() message.Send())
+        Assert.Equal("A problem occurred using MAPI. Error code is: 11", ex.Message)
+    End Sub
+
+    <Fact>
     Public Sub AddAttachmentRefusesMissingFileAndListsExistingOne()
         Dim message As New Mapi()
         Dim missing As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
