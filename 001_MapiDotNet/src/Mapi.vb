@@ -307,6 +307,10 @@ Public Class Mapi
 
         Dim func As New IntPtr
         func = GetProcAddress(pInst, "MAPISendMail")
+        If func = IntPtr.Zero Then
+            If pInst <> IntPtr.Zero Then FreeLibrary(pInst)
+            Throw New MapiException("MAPISendMail could not be loaded from mapi32.dll.")
+        End If
         MAPISendMail = CType(Marshal.GetDelegateForFunctionPointer(func, GetType(MAPISendMailDelegate)), MAPISendMailDelegate)
 
         Err = 0

@@ -44,6 +44,15 @@ Public Class MapiTests
 
         Dim ex = Assert.Throws(Of MapiException)(Sub() message.Send())
         Assert.Equal("A problem occurred using MAPI. Error code is: 11", ex.Message)
+
+        Dim windir As String = Environment.GetEnvironmentVariable("windir")
+        Environment.SetEnvironmentVariable("windir", Path.GetTempPath())
+        Try
+            ex = Assert.Throws(Of MapiException)(Sub() message.Send())
+            Assert.Equal("MAPISendMail could not be loaded from mapi32.dll.", ex.Message)
+        Finally
+            Environment.SetEnvironmentVariable("windir", windir)
+        End Try
     End Sub
 
     <Fact>
