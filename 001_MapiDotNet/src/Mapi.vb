@@ -203,7 +203,8 @@ Public Class Mapi
 
     'Send off the message
     Public Overridable Sub Send()
-        'Message structure
+        'Message structure, made anew so that nothing of an earlier Send is sent again
+        m_message = New MapiMessage()
 
         'Recipients and file structures
         Dim al As New ArrayList
