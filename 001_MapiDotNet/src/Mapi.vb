@@ -248,6 +248,8 @@ Public Class Mapi
         m_thread.Start()
         ' Join makes Send block until sendInternal returns.
         m_thread.Join()
+        FreeBlock(m_message.recips, m_message.recipCount, GetType(MapiRecipDesc))
+        FreeBlock(m_message.files, m_message.fileCount, GetType(MapiFileDesc))
         If sendError IsNot Nothing Then Throw sendError
 
     End Sub
@@ -368,6 +370,16 @@ Public Class Mapi
 
         Return p
     End Function
+
+    'Release a block made by AllocRecipients or AllocAttachments with the strings marshaled into it
+    Private Sub FreeBlock(ByVal p As IntPtr, ByVal count As Integer, ByVal type As Type)
+        If p = IntPtr.Zero Then Return
+        Dim structSize As Integer = Marshal.SizeOf(type)
+        For i As Integer = 0 To count - 1
+            Marshal.DestroyStructure(New IntPtr(p.ToInt64() + i * structSize), type)
+        Next
+        Marshal.FreeHGlobal(p)
+    End Sub
 
     'Convert the array of file attachment descriptor structures into an
     'an unmanaged chunk of memory and return a pointer to the memory
