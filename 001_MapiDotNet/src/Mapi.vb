@@ -9,7 +9,7 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Public Class Mapi
     ' Set up internal storage variables
-    Private m_message As New MapiMessage()
+    Private m_message As MapiMessage
     Private m_thread As Thread = Nothing
     Private m_toRecips As New List(Of MapiRecipient)
     Private m_ccRecips As New List(Of MapiRecipient)
