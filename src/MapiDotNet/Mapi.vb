@@ -196,8 +196,7 @@ Public Class Mapi
         If File.Exists(filename) Then
             m_attachments.Add(filename)
         Else
-            Dim ex As New MapiException("File does not exist.")
-            Throw ex
+            Throw New MapiException("File does not exist.")
         End If
     End Sub
 
@@ -288,7 +287,7 @@ Public Class Mapi
     Private Sub sendInternal()
         Dim Err As Long
 
-        Dim pInst As New IntPtr
+        Dim pInst As IntPtr
         Dim PathData As String = Environment.GetEnvironmentVariable("windir")
         ' windir may or may not end in a backslash, and the DLL paths below need one.
         If Not PathData.EndsWith("\") Then
@@ -308,20 +307,16 @@ Public Class Mapi
             pInst = LoadLibrary(PathData + "System32\mapi32.dll")
         End If
 
-        Dim func As New IntPtr
-        func = GetProcAddress(pInst, "MAPISendMail")
+        Dim func As IntPtr = GetProcAddress(pInst, "MAPISendMail")
         If func = IntPtr.Zero Then
             If pInst <> IntPtr.Zero Then FreeLibrary(pInst)
             Throw New MapiException("MAPISendMail could not be loaded from mapi32.dll.")
         End If
         MAPISendMail = CType(Marshal.GetDelegateForFunctionPointer(func, GetType(MAPISendMailDelegate)), MAPISendMailDelegate)
 
-        Err = 0
-        Dim winhandle As IntPtr = IntPtr.Zero
-        m_winhandle = winhandle
         ' A zero session lets MAPI log on on its own, and a zero window handle gives the dialog no
         ' parent. MAPI_DIALOG opens the message for review instead of sending it silently.
-        Err += MAPISendMail(m_session, m_winhandle, m_message, MAPI_DIALOG, 0)
+        Err = MAPISendMail(m_session, m_winhandle, m_message, MAPI_DIALOG, 0)
 
         ' The MAPISendMail delegate points into this library and must not be called after it is
         ' freed.
@@ -329,8 +324,7 @@ Public Class Mapi
 
         ' Code 0 is success and 1 means the user cancelled, so neither is raised as an error.
         If Err > MAPI_E_USER_ABORT Then
-            Dim ex As New MapiException("A problem occurred using MAPI. Error code is: " & Err)
-            Throw ex
+            Throw New MapiException("A problem occurred using MAPI. Error code is: " & Err)
         End If
 
     End Sub
