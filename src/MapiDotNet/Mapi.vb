@@ -260,25 +260,25 @@ Public Class Mapi
 
 
         Dim al As New ArrayList
-        Dim outlookDesc As MapiRecipDesc
+        Dim recipDesc As MapiRecipDesc
 
 
         For Each m As MapiRecipient In recipients
-            outlookDesc = New MapiRecipDesc()
+            recipDesc = New MapiRecipDesc()
             ' If the name is empty the address is shown instead. If both are empty, name and
             ' address stay Nothing.
             If Not String.IsNullOrEmpty(m.Name) Then
-                outlookDesc.name = m.Name
+                recipDesc.name = m.Name
             ElseIf Not String.IsNullOrEmpty(m.Email) Then
-                outlookDesc.name = m.Email
+                recipDesc.name = m.Email
             End If
 
             If Not String.IsNullOrEmpty(m.Email) Then
-                outlookDesc.address = m.Email
+                recipDesc.address = m.Email
             End If
 
-            outlookDesc.recipClass = type
-            al.Add(outlookDesc)
+            recipDesc.recipClass = type
+            al.Add(recipDesc)
         Next
 
         Return al
@@ -392,19 +392,19 @@ Public Class Mapi
         structSize = Marshal.SizeOf(GetType(MapiFileDesc))
         p = Marshal.AllocHGlobal(attachments.Count * structSize)
 
-        Dim m_file As New MapiFileDesc
+        Dim fileDesc As New MapiFileDesc
         ' A position of -1 tells MAPI not to place the attachment inside the body text. The same
         ' descriptor is reused, because StructureToPtr writes its current values into each slot.
-        m_file.position = -1
+        fileDesc.position = -1
         l = p.ToInt64()
 
         For Each strFileName As String In attachments
             Dim f As New FileInfo(strFileName)
             ' name is the file name shown to the user, and path is the full path MAPI reads the
             ' file from.
-            m_file.name = f.Name
-            m_file.path = f.FullName
-            Marshal.StructureToPtr(m_file, New IntPtr(l), False)
+            fileDesc.name = f.Name
+            fileDesc.path = f.FullName
+            Marshal.StructureToPtr(fileDesc, New IntPtr(l), False)
 
             l += structSize
         Next
